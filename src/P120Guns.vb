@@ -145,9 +145,14 @@ Partial Public Class P120Guns
             lastShotMFX = Now
         End Sub
         Public Sub tick()
+            If Not Exists(p120) Then
+                remove()
+                Return
+            End If
+
             If Not soundDistOff = 0 Then
                 soundDistOff *= 0.99
-                If soundDistOff < 0.01 Then
+                If System.Math.Abs(soundDistOff) < 0.01 Then
                     soundDistOff = 0
                 End If
                 attachGun
@@ -323,6 +328,26 @@ Partial Public Class P120Guns
         Interval = waitTime
         playerControlling = True
         lastShoot = Now
+        rnd = New Random()
+
+        settings = New CustomIniFile(".\scripts\settings.ini")
+        configIni = New CustomIniFile(scriptFolder & "config.ini")
+        bEnabled = CBool(configIni.settingsGetString("bEnabled", "general", "True", False))
+        lastPress = CShort(configIni.settingsGetString("shootMode", "general", "0", False))
+
+        p120Model = New Model(barrelModelStr)
+        gunModel = New Model("p120_gun_base")
+        barrelModel = New Model("p120_gun_barrel")
+        weaponHash = Game.GenerateHash("WEAPON_HEAVYSNIPER")
+
+        mMenu = New TMenu(SCRIPT_NAME & SCRIPT_VERSION)
+        mMenu.addItem("close", "Fechar", empty)
+        mMenu.addItem("shootMode", "Modo de tiro", getPressStr)
+        mMenu.addItem("spawn", "Criar barco", empty)
+        mMenu.addItem("bEnabled", "Ativado", CStr(bEnabled))
+        mMenu.addItem("options", "Opções", empty)
+        mOptMenu = New TMenu("Opções")
+        mOptMenu.addItem("close", "Voltar", empty)
     End Sub
 
     Private Sub menuClose()
