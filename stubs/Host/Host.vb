@@ -39,13 +39,11 @@ Public Module Host
             Case "key"
                 StandIn.keyDown(script, [Enum].Parse(GetType(Keys), w(1)))
             Case "hold", "free"
-                Dim c As controls, k As Keys = Keys.None
+                Dim c As controls, k As Keys, held As Boolean = w(0) = "hold"
                 If [Enum].TryParse(w(1), c) Then
-                    If w(0) = "hold" Then StandIn.controls(c) = 0 Else StandIn.controls.Remove(c)
-                ElseIf [Enum].TryParse(w(1), k) AndAlso w(0) = "hold" Then
-                    StandIn.keys.Add(k)
-                Else
-                    StandIn.keys.Remove(k)
+                    If held Then StandIn.controls(c) = 0 Else StandIn.controls.Remove(c)
+                ElseIf [Enum].TryParse(w(1), k) Then
+                    If held Then StandIn.keys.Add(k) Else StandIn.keys.Remove(k)
                 End If
             Case "goto"
                 Game.Player.Character.Position = New Vector3(n(0), n(1), n(2))
