@@ -67,6 +67,7 @@ Partial Public Class P120Guns
             gun_barrel = World.CreateProp(barrelModel, getCreationPos(15.0, 15.0), False, False)
             Wait(10)
             If Not Exists(gun_barrel)
+                gun_base.Delete()
                 Return
             End If
 
