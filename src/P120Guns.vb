@@ -25,7 +25,7 @@ Partial Public Class P120Guns
     ''' <summary>
     ''' Shared firing mode, read by every gun: 0 is explosive, 1 is .50 style.
     ''' </summary>
-    Private Shared lastPress As Short = 0
+    Private Shared shootMode As Short = 0
 
     Private Class pointInfo
         Public p120 As Vehicle = Nothing
@@ -126,7 +126,7 @@ Partial Public Class P120Guns
         ''' </summary>
         Public Sub shoot()
             Dim shootDelay As Short = 1000
-            If lastPress = 1 Then
+            If shootMode = 1 Then
                 shootDelay = 400
             End If
 
@@ -163,12 +163,12 @@ Partial Public Class P120Guns
                 Dim ts As TimeSpan = Now.Subtract(lastShotMFX)
                 ' In explosive mode the round fires about 75 ms after shoot; in .50 mode doMFX
                 ' goes false at once, so it fires on the first tick after shoot.
-                doMFX = ts.TotalMilliseconds < 75 AndAlso lastPress = 0
+                doMFX = ts.TotalMilliseconds < 75 AndAlso shootMode = 0
 
                 If Not doMFX Then
                     Dim offSet As Vector3 = New Vector3(0.28,2.7,0)
                     Dim barrelPos As Vector3 = gun_barrel.GetOffsetInWorldCoords(offSet)
-                    If lastPress = 0 Then
+                    If shootMode = 0 Then
                         addExplosion(barrelPos + Vector3.WorldDown * 50, TExplosionType.Grenade, 0.2, 0.1, False, True, user)
                     End If
 
@@ -179,7 +179,7 @@ Partial Public Class P120Guns
                     fireSingleBullet(barrelPos + Vector3.WorldUp * 2, aimPos, user, 150, 1000, weaponHash, True, True, False, True)
 
                     ptfx_triggerOnEntity(gun_barrel, "muz_minigun","core", offSet,New Vector3(0,0,90),4)
-                    If lastPress = 0 Then
+                    If shootMode = 0 Then
                         ptfx_triggerOnEntity(gun_barrel, "muz_tank","core", offSet,New Vector3(0,0,0),0.5)
                     Else
                         ptfx_triggerOnEntity(gun_barrel, "muz_tank","core", offSet,New Vector3(0,0,0),0.01)
@@ -190,7 +190,7 @@ Partial Public Class P120Guns
 
                     ' The camera shakes only when the gun's user is the player.
                     If user.Handle = Game.Player.Character.Handle Then
-                        If lastPress = 0 Then
+                        If shootMode = 0 Then
                             shakePlayerCam(2, 0.1)
                         Else
                             shakePlayerCam(2, 0.01)
@@ -204,7 +204,7 @@ Partial Public Class P120Guns
                 ' handled here. Vector3.Zero is treated as no impact.
                 Dim hitPos As Vector3 = user.GetLastWeaponImpactCoords()
                 If Not hitPos = Vector3.Zero Then
-                    If lastPress = 0 Then
+                    If shootMode = 0 Then
                         addExplosion(hitPos, TExplosionType.Grenade, 2, 0.1, True, True, user)
                     Else
                         Dim dVec As Vector3 = Vector3.Normalize(hitPos - gun_barrel.GetOffsetInWorldCoords(Vector3.Zero))
@@ -334,7 +334,7 @@ Partial Public Class P120Guns
         settings = New CustomIniFile(".\scripts\settings.ini")
         configIni = New CustomIniFile(scriptFolder & "config.ini")
         bEnabled = CBool(configIni.settingsGetString("bEnabled", "general", "True", False))
-        lastPress = CShort(configIni.settingsGetString("shootMode", "general", "0", False))
+        shootMode = CShort(configIni.settingsGetString("shootMode", "general", "0", False))
 
         p120Model = New Model(barrelModelStr)
         gunModel = New Model("p120_gun_base")
@@ -343,7 +343,7 @@ Partial Public Class P120Guns
 
         mMenu = New TMenu(SCRIPT_NAME & SCRIPT_VERSION)
         mMenu.addItem("close", "Fechar", empty)
-        mMenu.addItem("shootMode", "Modo de tiro", getPressStr)
+        mMenu.addItem("shootMode", "Modo de tiro", getShootModeStr)
         mMenu.addItem("spawn", "Criar barco", empty)
         mMenu.addItem("bEnabled", "Ativado", CStr(bEnabled))
         mMenu.addItem("options", "Opções", empty)
@@ -378,13 +378,13 @@ Partial Public Class P120Guns
                 Return
             ElseIf mMenu.selectedItem.name = "shootMode"
                 ' Cycles 0, 1, 0 and saves the choice.
-                lastPress += CShort(1)
-                If lastPress > 1 Then
-                    lastPress = 0
+                shootMode += CShort(1)
+                If shootMode > 1 Then
+                    shootMode = 0
                 End If
 
-                mMenu.selectedItem.value = getPressStr
-                configIni.WriteINI("shootMode", "general", lastPress)
+                mMenu.selectedItem.value = getShootModeStr
+                configIni.WriteINI("shootMode", "general", shootMode)
             ElseIf mMenu.selectedItem.name = "spawn"
                 ' The boat is created 50 units ahead of the camera and 10 above it, then put on
                 ' the ground. It gets its gun on the next scan if it is within 100 units of the
@@ -598,8 +598,8 @@ Partial Public Class P120Guns
         Return False
     End Function
 
-    Private Shared Function getPressStr() As String
-        If lastPress = 0
+    Private Shared Function getShootModeStr() As String
+        If shootMode = 0
             Return "Explosivo"
         End If
 
