@@ -36,7 +36,7 @@ Partial Public Class P120Guns
         Private ang_barrel As Vector3
         Private aimPos As Vector3
         Private lastShot As DateTime
-        Private soundDistOff As Double = 0
+        Private recoilOffset As Double = 0
         Private lastShotMFX As DateTime
         Private doMFX As Boolean = False
         ''' <summary>
@@ -102,8 +102,8 @@ Partial Public Class P120Guns
         Private Sub attachGun()
             gun_base.AttachTo(p120, 0, New Vector3(0.06, 36.4, 6.75), New Vector3(ang_base.X, ang_base.Y, ang_base.Z))
             ' The barrel is attached to the base, so it inherits the base yaw and only adds pitch.
-            ' soundDistOff shifts it along Y.
-            gun_barrel.AttachTo(gun_base, 0, New Vector3(-0.285, (-0.199) + soundDistOff, 1.3), New Vector3(ang_barrel.X, ang_barrel.Y, ang_barrel.Z))
+            ' recoilOffset shifts it along Y.
+            gun_barrel.AttachTo(gun_base, 0, New Vector3(-0.285, (-0.199) + recoilOffset, 1.3), New Vector3(ang_barrel.X, ang_barrel.Y, ang_barrel.Z))
         End Sub
         Public Sub aimAt(pos As Vector3, pUser As Ped)
             user = pUser
@@ -151,10 +151,10 @@ Partial Public Class P120Guns
                 Return
             End If
 
-            If Not soundDistOff = 0 Then
-                soundDistOff *= 0.99
-                If System.Math.Abs(soundDistOff) < 0.01 Then
-                    soundDistOff = 0
+            If Not recoilOffset = 0 Then
+                recoilOffset *= 0.99
+                If System.Math.Abs(recoilOffset) < 0.01 Then
+                    recoilOffset = 0
                 End If
                 attachGun
             End If
@@ -186,7 +186,7 @@ Partial Public Class P120Guns
                     End If
 
                     ' Pulls the barrel 0.3 units back along its Y axis when it fires.
-                    soundDistOff = -0.300
+                    recoilOffset = -0.300
 
                     ' The camera shakes only when the gun's user is the player.
                     If user.Handle = Game.Player.Character.Handle Then
