@@ -20,7 +20,7 @@ Partial Public Class P120Guns
     ''' fires.
     ''' </summary>
     Private Shared tickCount As Short = 0
-    Private Shared cannotTiltRot As Boolean = False
+    Private Shared controllerInUse As Boolean = False
 
     ''' <summary>
     ''' Shared firing mode, read by every gun: 0 is explosive, 1 is .50 style.
@@ -291,7 +291,7 @@ Partial Public Class P120Guns
 
     Private lastShoot As DateTime
     Private barrelModelStr As String = "p120"
-    Private lastPressCamCached As Boolean = False
+    Private gunCamActive As Boolean = False
 
     Private Shared weaponHash As Integer
     Private Shared p120Model As Model
@@ -447,8 +447,8 @@ Partial Public Class P120Guns
         End If
         menuLoop()
 
-        cannotTiltRot = usingController()
-        If cannotTiltRot Then
+        controllerInUse = usingController()
+        If controllerInUse Then
             If control_showMenuPressed() Then
                 menuClose()
             ElseIf control_selectMenuItemPressed() Then
@@ -485,10 +485,9 @@ Partial Public Class P120Guns
 
     Private Sub refreshGunsPos()
         If aimGun Is Nothing Then
-            ' lastPressCamCached records that the gun camera is active, so it is released only
-            ' once.
-            If lastPressCamCached Then
-                lastPressCamCached = False
+            ' The gun camera is released only once.
+            If gunCamActive Then
+                gunCamActive = False
                 deactivateCam
             End If
             If Not Game.Player.Character.IsAlive OrElse Game.Player.Character.IsRagdoll Then
@@ -527,7 +526,7 @@ Partial Public Class P120Guns
             camZOff = 2
             camDistCoef = 1.75
             camTick(aimGun.gun_base, 1)
-            lastPressCamCached = True
+            gunCamActive = True
 
             Dim fColor As Color = Color.White
             ' The aim target is 200 units along the camera direction and 12 units up.
