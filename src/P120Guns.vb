@@ -41,7 +41,7 @@ Partial Public Class P120Guns
         Private doMFX As Boolean = False
         ''' <summary>
         ''' Every failed creation step returns before _allGuns.Add, so only a fully built gun is
-        ''' ticked or counted by isValidTarget.
+        ''' ticked or counted by hasGun.
         ''' </summary>
         Public Sub New(pShip As Vehicle, pSpawnPos As Vector3)
             p120 = pShip
@@ -290,7 +290,7 @@ Partial Public Class P120Guns
     Private playerControlling As Boolean = True
 
     Private lastShoot As DateTime
-    Private barrelModelStr As String = "p120"
+    Private p120ModelStr As String = "p120"
     Private gunCamActive As Boolean = False
 
     Private Shared weaponHash As Integer
@@ -336,7 +336,7 @@ Partial Public Class P120Guns
         bEnabled = CBool(configIni.settingsGetString("bEnabled", "general", "True", False))
         shootMode = CShort(configIni.settingsGetString("shootMode", "general", "0", False))
 
-        p120Model = New Model(barrelModelStr)
+        p120Model = New Model(p120ModelStr)
         gunModel = New Model("p120_gun_base")
         barrelModel = New Model("p120_gun_barrel")
         weaponHash = Game.GenerateHash("WEAPON_HEAVYSNIPER")
@@ -567,7 +567,7 @@ Partial Public Class P120Guns
                     Continue For
                 End If
 
-                If isValidTarget(veh) Then
+                If hasGun(veh) Then
                     Continue For
                 End If
 
@@ -582,7 +582,7 @@ Partial Public Class P120Guns
     ''' Returns True when veh already carries a registered gun. Entries whose boat no longer exists
     ''' are skipped.
     ''' </summary>
-    Private Shared Function isValidTarget(veh As Vehicle) As Boolean
+    Private Shared Function hasGun(veh As Vehicle) As Boolean
         For Each g In _allGuns
             Try
                 If Not (Exists(g.p120) AndAlso g.p120.Handle = veh.Handle) Then
