@@ -100,10 +100,10 @@ Partial Public Class P120Guns
             _allGuns.Remove(Me)
         End Sub
         Private Sub attachGun()
-            gun_base.AttachTo(p120, 0, New Vector3(0.06, 36.4, 6.75), New Vector3(ang_base.X, ang_base.Y, ang_base.Z))
+            gun_base.AttachTo(p120, 0, New Vector3(0.06, 36.4, 6.75), ang_base)
             ' The barrel is attached to the base, so it inherits the base yaw and only adds pitch.
             ' recoilOffset shifts it along Y.
-            gun_barrel.AttachTo(gun_base, 0, New Vector3(-0.285, (-0.199) + recoilOffset, 1.3), New Vector3(ang_barrel.X, ang_barrel.Y, ang_barrel.Z))
+            gun_barrel.AttachTo(gun_base, 0, New Vector3(-0.285, -0.199 + recoilOffset, 1.3), ang_barrel)
         End Sub
         Public Sub aimAt(pos As Vector3, pUser As Ped)
             user = pUser
@@ -159,7 +159,7 @@ Partial Public Class P120Guns
                 attachGun
             End If
 
-            If doMFX = True Then
+            If doMFX Then
                 Dim ts As TimeSpan = Now.Subtract(lastShotMFX)
                 ' In explosive mode the round fires about 75 ms after shoot; in .50 mode doMFX
                 ' goes false at once, so it fires on the first tick after shoot.
@@ -180,9 +180,9 @@ Partial Public Class P120Guns
 
                     ptfx_triggerOnEntity(gun_barrel, "muz_minigun","core", offSet,New Vector3(0,0,90),4)
                     If shootMode = 0 Then
-                        ptfx_triggerOnEntity(gun_barrel, "muz_tank","core", offSet,New Vector3(0,0,0),0.5)
+                        ptfx_triggerOnEntity(gun_barrel, "muz_tank","core", offSet,Vector3.Zero,0.5)
                     Else
-                        ptfx_triggerOnEntity(gun_barrel, "muz_tank","core", offSet,New Vector3(0,0,0),0.01)
+                        ptfx_triggerOnEntity(gun_barrel, "muz_tank","core", offSet,Vector3.Zero,0.01)
                     End If
 
                     ' Pulls the barrel 0.3 units back along its Y axis when it fires.
@@ -228,7 +228,7 @@ Partial Public Class P120Guns
                         If raycast.DitHitEntity Then
                             entList.Add(raycast.HitEntity)
                             If isVehicle(raycast.HitEntity) Then
-                                ptfx_triggerOnEntity(raycast.HitEntity, "ent_ray_big_drill_start_sparks", "des_bigjobdrill", raycast.HitEntity.GetOffsetFromWorldCoords(hitPos), New Vector3(0,0,0), 1)
+                                ptfx_triggerOnEntity(raycast.HitEntity, "ent_ray_big_drill_start_sparks", "des_bigjobdrill", raycast.HitEntity.GetOffsetFromWorldCoords(hitPos), Vector3.Zero, 1)
                                 draw3dText("x", raycast.HitEntity.GetOffsetFromWorldCoords(hitPos), Nothing, Nothing, True, True, 0.3, 0)
                             End If
                         End If
@@ -248,8 +248,7 @@ Partial Public Class P120Guns
                                     ' -0.5, -0.25, 0, 0.25 and 0.5. Each point is converted to
                                     ' vehicle-local coordinates before SET_VEHICLE_DAMAGE.
                                     For i As Double = -0.5 To 0.5 Step 0.25
-                                        Dim p As Vector3 = hitPos
-                                        p = [Function].Call(Of Vector3)(Hash.GET_OFFSET_FROM_ENTITY_GIVEN_WORLD_COORDS, ent, p.X, p.Y, p.Z+i)
+                                        Dim p As Vector3 = [Function].Call(Of Vector3)(Hash.GET_OFFSET_FROM_ENTITY_GIVEN_WORLD_COORDS, ent, hitPos.X, hitPos.Y, hitPos.Z+i)
                                         [Function].Call(Hash.SET_VEHICLE_DAMAGE, ent, p.X, p.Y, p.Z, 200.0, 150.0, 1)
                                     Next
 
@@ -305,8 +304,7 @@ Partial Public Class P120Guns
     ''' The key is cleared first, so each request opens the menu once.
     ''' </summary>
     Private Sub menuLoop()
-        Dim cD As DateTime = Now
-        If cD.Subtract(lastRefresh).TotalMilliseconds > 1000 Then
+        If Now.Subtract(lastRefresh).TotalMilliseconds > 1000 Then
             lastRefresh = Now
             If settings.settingsGetString("menu", "display", empty, True) = THelper.getScriptname() Then
                 settings.WriteINI("menu", "display", empty)
@@ -378,7 +376,7 @@ Partial Public Class P120Guns
                 Return
             ElseIf mMenu.selectedItem.name = "shootMode"
                 ' Cycles 0, 1, 0 and saves the choice.
-                shootMode += CShort(1)
+                shootMode += 1
                 If shootMode > 1 Then
                     shootMode = 0
                 End If
